@@ -66,6 +66,7 @@ Public Class LorlarexCOM
 			strXML = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot>" & SqlResults & "</dataroot>"
 		Catch ex As SqlException
 			strXML = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot><tjError ID=""" & ex.Number.ToString & """" & " Description=" & """" & ex.Message & """" & "/></dataroot>"
+			Return 0
 		Catch ex As Exception
 			' For non-SQL errors ID holds the message text, not a number, and Description
 			' holds the stack trace.
