@@ -65,12 +65,14 @@ Public Class LorlarexCOM
 			oConn.Close()
 			strXML = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot>" & SqlResults & "</dataroot>"
 		Catch ex As SqlException
-			strXML = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot><tjError ID=""" & ex.Number.ToString & """" & " Description=" & """" & ex.Message & """" & "/></dataroot>"
+			strXML = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot><tjError ID=""" & ex.Number.ToString & """" & " Description=" & """" & Security.SecurityElement.Escape(ex.Message) & """" & "/></dataroot>"
+			oConn.Dispose()
 			Return 0
 		Catch ex As Exception
 			' For non-SQL errors ID holds the message text, not a number, and Description
 			' holds the stack trace.
-			strXML = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot><tjError ID=""" & ex.Message & """" & " Description=" & """" & ex.StackTrace & """" & "/></dataroot>"
+			strXML = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot><tjError ID=""" & Security.SecurityElement.Escape(ex.Message) & """" & " Description=" & """" & Security.SecurityElement.Escape(ex.StackTrace) & """" & "/></dataroot>"
+			oConn?.Dispose()
 			Return 0
 		End Try
 		Return 1
@@ -106,8 +108,11 @@ Public Class LorlarexCOM
 			' The reader must be closed before the next command runs on oConn, because the
 			' connection allows only one open reader at a time.
 			cmdStatus.Dispose()
-			'Execute response module
-			ExecImportResponse(strXML)
+			'Execute response module; when it fails, its error document is the result
+			If ExecImportResponse(strXML) = 0 Then
+				oConn.Dispose()
+				Return 0
+			End If
 			strXML = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot>" & strXML & "</dataroot>"
 		Catch ex As SqlException
 			' The SQL error number and message go to the response procedure, and its output
@@ -121,10 +126,10 @@ Public Class LorlarexCOM
 			oConn.Close()
 			Return 0
 		Catch ex As Exception
-			strXML = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot><tjError ID=""" & ex.Message & """" & " Description=" & """" & ex.StackTrace & """" & "/></dataroot>"
+			strXML = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot><tjError ID=""" & Security.SecurityElement.Escape(ex.Message) & """" & " Description=" & """" & Security.SecurityElement.Escape(ex.StackTrace) & """" & "/></dataroot>"
 			'Close the connection
-			oConn.Dispose()
-			oConn.Close()
+			oConn?.Dispose()
+			oConn?.Close()
 			Return 0
 		End Try
 		'Close the connection
@@ -177,10 +182,10 @@ Public Class LorlarexCOM
 			dsGet.Dispose()
 			adpStatus.Dispose()
 		Catch ex As SqlException
-			strResult = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot><tjError ID=""" & ex.Message & """" & " Description=" & """" & ex.StackTrace & """" & "/></dataroot>"
+			strResult = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot><tjError ID=""" & Security.SecurityElement.Escape(ex.Message) & """" & " Description=" & """" & Security.SecurityElement.Escape(ex.StackTrace) & """" & "/></dataroot>"
 			Return 0
 		Catch ex As Exception
-			strResult = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot><tjError ID=""" & ex.Message & """" & " Description=" & """" & ex.StackTrace & """" & "/></dataroot>"
+			strResult = "<?xml version=""1.0"" encoding=""utf-8"" ?><dataroot><tjError ID=""" & Security.SecurityElement.Escape(ex.Message) & """" & " Description=" & """" & Security.SecurityElement.Escape(ex.StackTrace) & """" & "/></dataroot>"
 			Return 0
 		End Try
 		Return 1

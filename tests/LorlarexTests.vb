@@ -29,6 +29,9 @@ Public Class LorlarexTests
 		Dim iResult As Short
 		Assert.Equal(Head & "<tjImport Rows=""2""/></dataroot>", Import("<Doc><Order No=""1""/><Order No=""2""/></Doc>", iResult))
 		Assert.Equal(1, iResult)
+		Dim strXML = "<Doc/>" ' a password with a semicolon: the connection string is rejected
+		Assert.Equal(0, New LorlarexCOM().ImportXML("sa", "p;w", "db", strServer, strXML))
+		Assert.StartsWith("Format of the initialization string", XDocument.Parse(strXML).Root.Element("tjError").@ID)
 	End Sub
 
 	<Fact>
@@ -48,5 +51,10 @@ Public Class LorlarexTests
 		Assert.Equal(0, iResult)
 		Assert.StartsWith(Head & "<tjError ID=""6603"" Description=""XML parsing: ", Export("<Book", iResult))
 		Assert.Equal(0, iResult)
+		Dim oCom As New LorlarexCOM, strXML = "<Book<"
+		Assert.Equal(0, oCom.ReturnXML("sa", "pw", "db", strServer, strXML))
+		Assert.StartsWith("XML parsing: The '<' character", XDocument.Parse(strXML).Root.Element("tjError").@Description)
+		Dim oConn As SqlClient.SqlConnection = GetType(LorlarexCOM).GetField("oConn", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(oCom)
+		Assert.Equal(ConnectionState.Closed, oConn.State)
 	End Sub
 End Class
