@@ -49,10 +49,9 @@ Public Class LorlarexTests
 		Dim iResult As Short
 		Assert.StartsWith("<tjError ID=""6603"" Description=""XML parsing: ", Import("<Doc><Order>", iResult))
 		Assert.Equal(0, iResult)
-		Assert.StartsWith(Head & "<tjError ID=""6603"" Description=""XML parsing: ", Export("<Book", iResult))
-		Assert.Equal(0, iResult)
 		Dim oCom As New LorlarexCOM, strXML = "<Book<"
 		Assert.Equal(0, oCom.ReturnXML("sa", "pw", "db", strServer, strXML))
+		Assert.StartsWith(Head & "<tjError ID=""6603"" Description=""XML parsing: ", strXML)
 		Assert.StartsWith("XML parsing: The '<' character", XDocument.Parse(strXML).Root.Element("tjError").@Description)
 		Dim oConn As SqlClient.SqlConnection = GetType(LorlarexCOM).GetField("oConn", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(oCom)
 		Assert.Equal(ConnectionState.Closed, oConn.State)
