@@ -27,7 +27,7 @@ Public Class LorlarexCOM
 			strQ = ""
 			strQ = "Data Source=" & strServer & ";Initial Catalog=" & strDbName & ";User Id=" & strUsr & ";Password=" & strPass & "; "
 			' Only CR+LF pairs are removed; a lone CR or LF stays in the request.
-			strXML = Replace(strXML, Chr(13) & Chr(10), "")
+			strXML = Replace(strXML, vbCrLf, "")
 			oConn = New SqlConnection(strQ)
 			'Create the command object
 			cmdStatus = New SqlCommand("spj_XmlEngine_Export", oConn)
@@ -87,7 +87,7 @@ Public Class LorlarexCOM
 			SqlResults = ""
 			strQ = ""
 			strQ = "Data Source=" & strServer & ";Initial Catalog=" & strDbName & ";User Id=" & strUsr & ";Password=" & strPass & "; "
-			strXML = Replace(strXML, Chr(13) & Chr(10), "")
+			strXML = Replace(strXML, vbCrLf, "")
 			oConn = New SqlConnection(strQ)
 			'Create the command object
 			cmdStatus = New SqlCommand("spj_XmlEngine_Import", oConn)
@@ -223,7 +223,7 @@ Friend Class LorlarexErrCath
 	End Sub
 
 	Private Sub InfoMsg(ByVal strMsg As String, Optional ByVal strTitle As String = "Kļūda")
-		MsgBox("Kļūda sistēmas operācijās: " & strMsg, 64, strTitle)
+		MsgBox("Kļūda sistēmas operācijās: " & strMsg, MsgBoxStyle.Information, strTitle)
 	End Sub
 End Class
 
