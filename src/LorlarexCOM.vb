@@ -192,10 +192,9 @@ Public Class LorlarexCOM
 	End Function
 	Private Function ClearImportChache() As Boolean
 		Try
-			Dim iTemp As Integer
 			Dim cmdStatus As SqlCommand = New SqlCommand("spj_XmlEngine_ImportRemoveDoc", oConn)
 			cmdStatus.CommandType = CommandType.StoredProcedure
-			iTemp = cmdStatus.ExecuteNonQuery()
+			cmdStatus.ExecuteNonQuery()
 		Catch ex As SqlException
 		Catch ex As Exception
 		End Try
